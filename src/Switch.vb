@@ -212,12 +212,9 @@ Public Class Switch
                 ReadProfile()
                 Dim wfilepath As String = ActionParameters
                 respareturn = send_to_astrometry(wfilepath, ApiKey, AdrSolv, ImgFld, ErrPos)
-                ' A successful SEND reply has the form "session|subid".
-                Dim xx As String() = Split(respareturn, psep)
-                session = xx(0)
-                session = session.ToString
+                ' A successful SEND reply has the form "session|subid". send_to_astrometry has
+                ' already set session and subid; an error reply is returned as it is.
                 WriteProfile()
-                subid = xx(1)
                 Action = respareturn
                 Exit Select
             '***************************************'
@@ -1012,7 +1009,7 @@ Public Class Switch
             ret = "ENROUTE1"
             Return ret
         End If
-        If result.errormessage <> "" Then
+        If result.error_message <> "" Then
             ret = "ERR01" & psep & result.error_message
             Return ret
         End If
