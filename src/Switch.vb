@@ -269,11 +269,11 @@ Public Class Switch
                 Dim session_rd As String = session
                 Dim apikey_rd As String = ApiKey
                 Dim AdrSolv_rd As String = AdrSolv
-                ' The cancel reply is overwritten below. The stored session becomes "-1"
-                ' whatever the server answered.
+                ' The cancel reply is overwritten below. The stored session is cleared
+                ' whatever the server answered, so the next SEND logs in again.
                 Dim resxret As String = get_url("/api/cancel")
                 respareturn = postjson(resxret, "dummy")
-                session = CStr(-1)
+                session = sessionDefault
                 WriteProfile()
                 respareturn = "ABORT Requested"
                 Action = respareturn
@@ -668,6 +668,9 @@ Public Class Switch
         End If
         subid = result.subid
         If Not status_valid(status) Or subid = "" Then
+            ' A refused upload clears the session (the server may no longer know it), so the
+            ' next SEND logs in again.
+            session = sessionDefault
             retx = "ERA005"
             Return retx
         End If

@@ -78,6 +78,9 @@ Public Class ServerTests
         Dim again As String = driver.Action("AstrometryNet:SEND", Here("data/pleiades.jpg"))
         Assert.Equal(first.Split("|"c)(0), again.Split("|"c)(0))
         Assert.NotEqual(first, again)
+        fixture.Start()
+        Assert.Equal("ERA005", driver.Action("AstrometryNet:SEND", Here("data/pleiades.jpg")))
+        Assert.Matches("^[0-9a-f]{32}\|[0-9]+$", driver.Action("AstrometryNet:SEND", Here("data/pleiades.jpg")))
     End Sub
 
     <Fact>
@@ -113,11 +116,11 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub AborAsksTheServerToCancelAndStoresSessionMinusOne()
+    Public Sub AborAsksTheServerToCancelAndALaterSendLogsInAgain()
         Dim driver As Switch = Connect()
         driver.Action("AstrometryNet:SEND", Here("data/pleiades.jpg"))
         Assert.Equal("ABORT Requested", driver.Action("AstrometryNet:ABOR", ""))
-        Assert.Equal("-1", DriverTests.Stored("Session"))
         Assert.Equal("FAILED", Stat(driver))
+        Assert.Matches("^[0-9a-f]{32}\|[0-9]+$", driver.Action("AstrometryNet:SEND", Here("data/pleiades.jpg")))
     End Sub
 End Class
