@@ -247,6 +247,7 @@ Public Class Switch
             Case "GETR"
                 Dim resxret As String
                 ReadProfile()
+                urlser = AdrSolv
                 Dim jobid_rd As String = jobid
                 ' "1" returns the WCS file URL and "2" the annotated image URL. Any other
                 ' value returns an error text instead of throwing.
@@ -269,6 +270,7 @@ Public Class Switch
                 Dim session_rd As String = session
                 Dim apikey_rd As String = ApiKey
                 Dim AdrSolv_rd As String = AdrSolv
+                urlser = AdrSolv_rd
                 ' The cancel reply is overwritten below. The stored session is cleared
                 ' whatever the server answered, so the next SEND logs in again.
                 Dim resxret As String = get_url("/api/cancel")
@@ -281,6 +283,7 @@ Public Class Switch
             Case Else
                 Throw New ActionNotImplementedException("Action " & ActionName & " is not supported by this driver")
         End Select
+        driver.Dispose()
         Return Action
     End Function
 
@@ -626,9 +629,8 @@ Public Class Switch
         ' picks the reply format in process_this_sub.
         Dim x = New Uri(url_Astrometry)
         url_is_local = x.IsLoopback
-        ' get_url builds every later request from urlser. STAT, GETR and ABOR therefore use
-        ' the address from the last SEND in this instance, or the field initializer before any
-        ' SEND.
+        ' get_url builds every later request from urlser. STAT, GETR and ABOR set it again
+        ' from the stored address.
         urlser = url_Astrometry
         Dim fpathjpg As String = ""
         Dim retx As String
@@ -827,16 +829,16 @@ Public Class Switch
         strmout.Write(fdBoundaryHeaderBytes, 0, fdBoundaryHeaderBytes.Length)
         strmout.Write(fdSepapysBytes, 0, fdSepapysBytes.Length)
         'Upload file content
-        Dim fsupl As FileStream = New FileStream(fnam.FullName, FileMode.Open, FileAccess.Read)
-        Dim bytesRead As Integer = fsupl.Read(fbuffer, 0, fbuffer.Length)
+        Using fsupl As FileStream = New FileStream(fnam.FullName, FileMode.Open, FileAccess.Read)
+            Dim bytesRead As Integer = fsupl.Read(fbuffer, 0, fbuffer.Length)
 
-        While bytesRead > 0
-            strmout.Write(fbuffer, 0, bytesRead)
-            evalprog += bytesRead
-            bytesRead = fsupl.Read(fbuffer, 0, fbuffer.Length)
-        End While
-        strmout.Write(fdfootmultiformBytes, 0, fdfootmultiformBytes.Length)
-        fsupl.Close()
+            While bytesRead > 0
+                strmout.Write(fbuffer, 0, bytesRead)
+                evalprog += bytesRead
+                bytesRead = fsupl.Read(fbuffer, 0, fbuffer.Length)
+            End While
+            strmout.Write(fdfootmultiformBytes, 0, fdfootmultiformBytes.Length)
+        End Using
         rawresp = ""
         Try
             Using strmin As Stream = req.GetResponse().GetResponseStream()
@@ -885,8 +887,9 @@ Public Class Switch
                 ser = New JavaScriptSerializer
                 result = ser.Deserialize(Of Defclass.astro_reponse)(wrawresp)
             Catch ex As Exception
-                ' When parsing fails, result keeps the previous reply and only resultx records
-                ' the error.
+                ' When parsing fails, result becomes a failed reply, so no earlier reply is
+                ' taken for this one.
+                result = New Defclass.astro_reponse With {.status = failed}
                 resultx = "ERA004"
             End Try
         Else
@@ -965,6 +968,7 @@ Public Class Switch
             ' returns before parsing, so result.jobs and error_message stay Nothing and the
             ' reply becomes "ENROUTE1".
             result = New Defclass.astro_reponse With {.status = failed}
+            urlser = url_Astrometry
             ' subid lives only in memory and is not stored in the profile. STAT works only
             ' after a SEND in the same process.
             ret = process_this_sub(subid)
@@ -1057,7 +1061,7 @@ Public Class Switch
         End If
         deserializ1(rawresp, "fsta")
         Try
-            ' The empty Catch covers a Nothing status after a reply that could not be parsed.
+            ' The empty Catch covers a Nothing status from a reply without one.
             If result.status.Contains(failed) Then resultx = "ERA004"
         Catch ex As Exception
         End Try
