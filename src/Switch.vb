@@ -85,7 +85,7 @@ Public Class Switch
     ''' <summary>
     ''' 262144000 bytes is 250 MiB. upload_file refuses larger files with "failed size".
     ''' </summary>
-    Const taillemax As Integer = 262144000 * 1
+    Const taillemax As Integer = 262144000
     Dim opt As New Defclass.request_upload
     Const failed As String = "failed"
     Const success As String = "success"
@@ -198,11 +198,11 @@ Public Class Switch
                 ' input never indexes past the end. "key|url" leaves ImgFld, ErrPos and
                 ' Arcsecperpx as "".
                 Dim prms As String() = Split(ActionParameters & psep & psep & psep & psep & psep & psep, psep)
-                ApiKey = prms(0).ToString
-                AdrSolv = prms(1).ToString
-                ImgFld = prms(2).ToString
-                ErrPos = prms(3).ToString
-                Arcsecperpx = prms(4).ToString
+                ApiKey = prms(0)
+                AdrSolv = prms(1)
+                ImgFld = prms(2)
+                ErrPos = prms(3)
+                Arcsecperpx = prms(4)
                 WriteProfile()
                 ' Assigning to the function name sets the return value. Exit Select then
                 ' reaches Return Action.
@@ -810,7 +810,7 @@ Public Class Switch
         prog = CInt(prog + fnam.Length)
         prog = prog + fdfootmultiformBytes.Length
         Dim req As HttpWebRequest = CType(WebRequest.Create(myurl), HttpWebRequest)
-        req.ContentType = Convert.ToString("multipart/form-data; boundary=") & fdboundary
+        req.ContentType = "multipart/form-data; boundary=" & fdboundary
         req.Method = "POST"
         req.KeepAlive = True
         ' 600000 ms is ten minutes, compared with 100 seconds for postjson.
@@ -927,7 +927,7 @@ Public Class Switch
         Dim mem As Stream
         ' ContentLength has to be the UTF-8 byte count, which exceeds the character count for
         ' non-ASCII text.
-        Dim D As [Byte]() = MyEncode(data)
+        Dim D As Byte() = MyEncode(data)
         Dim response As HttpWebResponse
         Dim request = DirectCast(WebRequest.Create(urlservice), HttpWebRequest)
         request.Method = "POST"
@@ -956,8 +956,8 @@ Public Class Switch
         End Try
         Return "ok"
     End Function
-    Private Function MyEncode(ByVal w As String) As [Byte]()
-        Dim str As [Byte]() = New UTF8Encoding().GetBytes(w)
+    Private Function MyEncode(ByVal w As String) As Byte()
+        Dim str As Byte() = New UTF8Encoding().GetBytes(w)
         Return str
     End Function
 
