@@ -188,8 +188,6 @@ Public Class Switch
         Dim action1 As String() = Split(ActionName & ":", ":")
         ' DATA parameters carry the API key, so they are masked in the log.
         TL.LogMessage("Action recv", ActionName & psep & If(action1(1) = "DATA", "****", ActionParameters))
-        Dim resptoinstrument As String = ""
-        Dim respareturn As String = ""
         Select Case action1(1)
             '*************************************'
             Case "DATA"
@@ -210,25 +208,18 @@ Public Class Switch
                 Exit Select
             Case "SEND"
                 ReadProfile()
-                Dim wfilepath As String = ActionParameters
-                respareturn = send_to_astrometry(wfilepath, ApiKey, AdrSolv, ImgFld, ErrPos)
+                Action = send_to_astrometry(ActionParameters, ApiKey, AdrSolv, ImgFld, ErrPos)
                 ' A successful SEND reply has the form "session|subid". send_to_astrometry has
                 ' already set session and subid; an error reply is returned as it is.
                 WriteProfile()
-                Action = respareturn
                 Exit Select
             '***************************************'
             Case "STAT"
                 ReadProfile()
-                Dim session_rd As String = session
-                Dim apikey_rd As String = ApiKey
-                Dim AdrSolv_rd As String = AdrSolv
-                respareturn = get_status_from_astrometry(apikey_rd, AdrSolv_rd, session_rd)
+                Action = get_status_from_astrometry(ApiKey, AdrSolv, session)
                 ' Status codes starting with "E" are replaced by the default before being
                 ' stored. GETR then builds its URLs only from a real job id or from "".
-                If Not jobid.StartsWith("E") Then
-                    jobid = jobid
-                Else
+                If jobid.StartsWith("E") Then
                     jobid = JobIdDefault
                 End If
                 Using driver
@@ -241,44 +232,34 @@ Public Class Switch
                         Throw New ActionNotImplementedException("Profile write error")
                     End Try
                 End Using
-                Action = respareturn
                 Exit Select
             '*************************************'
             Case "GETR"
-                Dim resxret As String
                 ReadProfile()
                 urlser = AdrSolv
-                Dim jobid_rd As String = jobid
                 ' "1" returns the WCS file URL and "2" the annotated image URL. Any other
                 ' value returns an error text instead of throwing.
                 Select Case ActionParameters
                     Case "1"
-                        resxret = get_url("/wcs_file/" & jobid_rd)
+                        Action = get_url("/wcs_file/" & jobid)
                     Case "2"
-                        resxret = get_url("/annotated_full/" & jobid_rd)
+                        Action = get_url("/annotated_full/" & jobid)
                     Case Else
-                        resxret = "erreur " & ActionName & " " & ActionParameters
+                        Action = "erreur " & ActionName & " " & ActionParameters
                 End Select
-                Action = resxret
                 Exit Select
             '*************************************'
             Case "VERS"
-                respareturn = Current_version
-                Action = respareturn
+                Action = Current_version
             Case "ABOR"
                 ReadProfile()
-                Dim session_rd As String = session
-                Dim apikey_rd As String = ApiKey
-                Dim AdrSolv_rd As String = AdrSolv
-                urlser = AdrSolv_rd
-                ' The cancel reply is overwritten below. The stored session is cleared
-                ' whatever the server answered, so the next SEND logs in again.
-                Dim resxret As String = get_url("/api/cancel")
-                respareturn = postjson(resxret, "dummy")
+                urlser = AdrSolv
+                ' The cancel reply is not read. The stored session is cleared whatever the
+                ' server answered, so the next SEND logs in again.
+                postjson(get_url("/api/cancel"), "dummy")
                 session = sessionDefault
                 WriteProfile()
-                respareturn = "ABORT Requested"
-                Action = respareturn
+                Action = "ABORT Requested"
                 Exit Select
             Case Else
                 Throw New ActionNotImplementedException("Action " & ActionName & " is not supported by this driver")
@@ -571,9 +552,8 @@ Public Class Switch
     End Sub
     Friend Sub tlogprofile(where As String)
 
-        Dim wh As String = where
         If Not IsNothing(TL) Then
-            TL.LogMessage(wh, $"ApiKey= {If(String.IsNullOrEmpty(ApiKey), "", "****")} adrsolv= {AdrSolv} imgfld= {ImgFld} Errpos= {ErrPos}")
+            TL.LogMessage(where, $"ApiKey= {If(String.IsNullOrEmpty(ApiKey), "", "****")} adrsolv= {AdrSolv} imgfld= {ImgFld} Errpos= {ErrPos}")
         End If
 
     End Sub
@@ -632,7 +612,6 @@ Public Class Switch
         ' get_url builds every later request from urlser. STAT, GETR and ABOR set it again
         ' from the stored address.
         urlser = url_Astrometry
-        Dim fpathjpg As String = ""
         Dim retx As String
         stop_requested = False
         If valid_path(filepath) Then
@@ -647,7 +626,6 @@ Public Class Switch
         End If
 
         processing_url = False
-        fpathjpg = filepath   'pour le moment
 
         ' A login happens only when session is empty. Otherwise the stored session is sent
         ' with the upload.
@@ -662,7 +640,7 @@ Public Class Switch
 
         datajson = MySerializer(opt)
 
-        Dim filepath_upload As New FileInfo(fpathjpg)
+        Dim filepath_upload As New FileInfo(filepath)
         status = upload_file(datajson, filepath_upload)
         If status.Contains(failed) Then
             retx = "ERA004|" & errcmp
