@@ -100,7 +100,7 @@ Public Class Switch
     Dim Parameters_Enabled As Boolean = True
     Const cancelfile As String = "cancel.txt"
     Dim fnamx As String = ""
-    Dim urlser As String = "http://nova.astrometry.net"
+    Dim urlser As String = AdrSolvDefault
     Dim datajson As String = ""
     Dim status As String = ""
     Dim rawresp As String = ""
@@ -123,7 +123,7 @@ Public Class Switch
         astroUtilities = New AstroUtils 'Initialise new astro utiliites object
         ' This clears the session just loaded from the profile. Later ReadProfile calls in
         ' SEND, STAT and ABOR load the stored value again.
-        session = ""
+        session = sessionDefault
         TL.LogMessage("Switch", "Completed initialisation")
         tlogprofile("INIT")
 
@@ -1021,9 +1021,9 @@ Public Class Switch
         ' Only the exact texts "success" and "failure" end the job. Everything else, including
         ' "failed" after a transport error, is reported as still running (ENROUTE3).
         Select Case status
-            Case = "success"
+            Case success
                 ret = "SOLVED"
-            Case = "failure"
+            Case "failure"
                 ret = "FAILED"
             Case Else : ret = "ENROUTE3"
         End Select
