@@ -159,17 +159,17 @@ Public Class Switch
     Public ReadOnly Property SupportedActions() As ArrayList Implements ISwitchV2.SupportedActions
         Get
             TL.LogMessage("SupportedActions Get", "Returning empty arraylist")
-            Dim supportedActions__1 As New ArrayList()
-            supportedActions__1.Clear()
-            supportedActions__1.Add("Connected()")
-            supportedActions__1.Add("Action()")
-            supportedActions__1.Add("Description")
-            supportedActions__1.Add("DriverInfo")
-            supportedActions__1.Add("DriverVersion()")
-            supportedActions__1.Add("InterfaceVersion()")
-            supportedActions__1.Add("Name")
-            supportedActions__1.Add("Dispose()")
-            Return supportedActions__1
+            Dim actions As New ArrayList()
+            actions.Clear()
+            actions.Add("Connected()")
+            actions.Add("Action()")
+            actions.Add("Description")
+            actions.Add("DriverInfo")
+            actions.Add("DriverVersion()")
+            actions.Add("InterfaceVersion()")
+            actions.Add("Name")
+            actions.Add("Dispose()")
+            Return actions
         End Get
     End Property
 
@@ -182,13 +182,13 @@ Public Class Switch
         If Not driver.IsRegistered(driverID) Then
             driver.Register(driverID, "Switchtype driver for access Astrometry.net")
         End If
-        ' Appending ":" guarantees at least two elements, so action1(1) always exists. The
+        ' Appending ":" guarantees at least two elements, so actionParts(1) always exists. The
         ' verb is the text after the first colon: "X:SEND" dispatches to SEND, while a name
         ' with no colon yields "" and reaches Case Else.
-        Dim action1 As String() = Split(ActionName & ":", ":")
+        Dim actionParts As String() = Split(ActionName & ":", ":")
         ' DATA parameters carry the API key, so they are masked in the log.
-        TL.LogMessage("Action recv", ActionName & psep & If(action1(1) = "DATA", "****", ActionParameters))
-        Select Case action1(1)
+        TL.LogMessage("Action recv", ActionName & psep & If(actionParts(1) = "DATA", "****", ActionParameters))
+        Select Case actionParts(1)
             '*************************************'
             Case "DATA"
                 tlogprofile("DATA_Before")
@@ -607,8 +607,8 @@ Public Class Switch
         url_is_local = False
         ' New Uri throws UriFormatException for text that is not an absolute URI. IsLoopback
         ' picks the reply format in process_this_sub.
-        Dim x = New Uri(url_Astrometry)
-        url_is_local = x.IsLoopback
+        Dim solverUri = New Uri(url_Astrometry)
+        url_is_local = solverUri.IsLoopback
         ' get_url builds every later request from urlser. STAT, GETR and ABOR set it again
         ' from the stored address.
         urlser = url_Astrometry
@@ -760,7 +760,7 @@ Public Class Switch
             Return "failed size"
         End If
         Dim strmout As Stream
-        Dim prog As Integer = 0
+        Dim contentLength As Integer = 0
         Dim evalprog As Double = 0
         Dim myurl As String = get_url("/api/upload")
 
@@ -772,7 +772,7 @@ Public Class Switch
         Dim fdheader As String = String.Format(vbCrLf & "--" & fdboundary & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & "Content-disposition: form-data; name=""request-json""" & vbCrLf & vbCrLf & "{0}", datajson)
         Dim fdBoundaryHeaderBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(fdheader)
         Dim fdsepheader As String = String.Format(vbCrLf & "--" & fdboundary & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & "Content-disposition: form-data; name=""file""; filename=""{0}""" & vbCrLf & vbCrLf, fnam.Name)
-        Dim fdSepapysBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(fdsepheader)
+        Dim fdSepHeaderBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(fdsepheader)
         Dim fdfootmultiform As String = vbCrLf & "--" & fdboundary & "--"
 
         Dim fdfootmultiformBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(fdfootmultiform)
@@ -781,12 +781,12 @@ Public Class Switch
         ' ContentLength must equal the exact byte count written: JSON part header, file part
         ' header, file bytes and footer. HttpWebRequest rejects a body whose length differs,
         ' so any new write to strmout must also be counted here.
-        prog = prog + fdBoundaryHeaderBytes.Length
-        prog = prog + fdSepapysBytes.Length
+        contentLength = contentLength + fdBoundaryHeaderBytes.Length
+        contentLength = contentLength + fdSepHeaderBytes.Length
         ' CInt raises OverflowException above 2147483647 bytes. The taillemax check above
         ' keeps the file under that limit.
-        prog = CInt(prog + fnam.Length)
-        prog = prog + fdfootmultiformBytes.Length
+        contentLength = CInt(contentLength + fnam.Length)
+        contentLength = contentLength + fdfootmultiformBytes.Length
         Dim req As HttpWebRequest = CType(WebRequest.Create(myurl), HttpWebRequest)
         req.ContentType = "multipart/form-data; boundary=" & fdboundary
         req.Method = "POST"
@@ -795,7 +795,7 @@ Public Class Switch
         req.Timeout = 600000
         req.Credentials = System.Net.CredentialCache.DefaultCredentials
 
-        req.ContentLength = prog
+        req.ContentLength = contentLength
         Try
             ' An unreachable server returns "failed" with errcmp set to "unavailable".
             strmout = req.GetRequestStream()
@@ -805,7 +805,7 @@ Public Class Switch
 
         End Try
         strmout.Write(fdBoundaryHeaderBytes, 0, fdBoundaryHeaderBytes.Length)
-        strmout.Write(fdSepapysBytes, 0, fdSepapysBytes.Length)
+        strmout.Write(fdSepHeaderBytes, 0, fdSepHeaderBytes.Length)
         'Upload file content
         Using fsupl As FileStream = New FileStream(fnam.FullName, FileMode.Open, FileAccess.Read)
             Dim bytesRead As Integer = fsupl.Read(fbuffer, 0, fbuffer.Length)
@@ -832,7 +832,7 @@ Public Class Switch
         End Try
 
         strmout.Close()
-        deserializ1(rawresp, "upld")
+        deserialize_reply(rawresp, "upld")
         Return result.status
     End Function
     Public Function CreateFormDataBoundary() As String
@@ -846,7 +846,7 @@ Public Class Switch
         Return myurl
     End Function
 
-    Private Sub deserializ1(ByVal wrawresp As String, ByVal etap As String)
+    Private Sub deserialize_reply(ByVal wrawresp As String, ByVal etap As String)
 
         Dim ser As JavaScriptSerializer
         If Not IsNothing(wrawresp) And wrawresp <> "" Then
@@ -890,7 +890,7 @@ Public Class Switch
             Return failed
         End If
         ' The reply is read from the shared rawresp that postjson filled, not from re.
-        deserializ1(rawresp, "conn")
+        deserialize_reply(rawresp, "conn")
 
         ' Catches a result that is still Nothing when nothing has been parsed yet.
         Try
@@ -1037,7 +1037,7 @@ Public Class Switch
             resultx = "ERA004"
             Return failed
         End If
-        deserializ1(rawresp, "fsta")
+        deserialize_reply(rawresp, "fsta")
         Try
             ' The empty Catch covers a Nothing status from a reply without one.
             If result.status.Contains(failed) Then resultx = "ERA004"
@@ -1068,7 +1068,7 @@ Public Class Switch
             resultx = "ERA004"
             Return failed
         End If
-        deserializ1(rawresp, "stat")
+        deserialize_reply(rawresp, "stat")
         Try
             If result.status.Contains(failed) Then resultx = "ERA004"
         Catch ex As Exception
